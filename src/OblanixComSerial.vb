@@ -103,8 +103,12 @@ Public Class OblanixComSerial
                 ' The four characters after the tag are a count, and the array gets count+1 slots:
                 ' "LSTDIG0012" gives 13.
                 ReDim lstDig(0 To CInt(strRecebida.Substring(6, 4)))
+                indice = 0
 
                 Espera_Digital = True
+                For Each baite As Char In strRecebida.Substring(10, strRecebida.IndexOf("$") - 9)
+                    RecebeDigitais(AscW(baite))
+                Next
 
 
             Else

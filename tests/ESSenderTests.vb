@@ -3,6 +3,8 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports Xunit
 
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class ESSenderTests
 
     Private Shared Function Recebe(ByVal servidor As TcpListener) As Byte()

@@ -85,7 +85,7 @@ Public Class ComSerial
     End Function
 
     Public Sub Responde(ByVal ESData As String)
-        strRecebida = ESData
+        Dim strRecebida As String = ESData
         Dim Dados(5) As String
         ' A valid reply needs 37 characters: 1 + 2 + 16 + 16 display text + last 2. Shorter input
         ' sends a fixed error reply instead.

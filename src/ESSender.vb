@@ -98,6 +98,7 @@ Public Class ESSender
             myCLIENT.Close()
         Catch exx As Exception
             My.Application.Grava_Log_Erro(exx)
+            myCLIENT.Close()
         End Try
 
         myNET = Nothing

@@ -159,7 +159,7 @@ Public Class OblanixComSerial
     ''' two are dropped.
     ''' </summary>
     Public Sub Responde(ByVal ESData As String)
-        strRecebida = ESData
+        Dim strRecebida As String = ESData
         Dim ESRespostatmp(5) As String
 
         If strRecebida.Length < 37 Then

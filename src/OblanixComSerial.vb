@@ -196,7 +196,7 @@ Public Class OblanixComSerial
         Else
 
             lstDig(indice) = baite
-            indice += CShort(CStr(1))
+            indice += 1
 
         End If
         If Espera_Digital = False Then

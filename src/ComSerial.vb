@@ -20,7 +20,6 @@ Public Class ComSerial
     Private Sub porta_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles porta.DataReceived
         '' aguarda 500 ms para chegar todos dados
         Dim strResposta As String = "FENRANIA;"
-        Dim Dados(3) As String
         Dim Recebeu As Boolean = False
 
         Dim inicio As Date = Now

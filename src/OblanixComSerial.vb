@@ -64,7 +64,6 @@ Public Class OblanixComSerial
     ''' </summary>
     Private Sub porta_DataReceived(ByVal sender As Object, ByVal e As IO.Ports.SerialDataReceivedEventArgs) Handles porta.DataReceived
         Dim fim_recepcao As Boolean = False
-        Dim estrutura(3) As String
         Dim tempi As DateTime
         Dim Prefixo As String = "FENRANIA"
         Dim x As Integer

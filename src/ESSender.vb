@@ -95,9 +95,9 @@ Public Class ESSender
                 myNET.Close()
                 myNET.Dispose()
             End If
-            myCLIENT.Close()
         Catch exx As Exception
             My.Application.Grava_Log_Erro(exx)
+        Finally
             myCLIENT.Close()
         End Try
 
